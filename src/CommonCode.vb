@@ -403,7 +403,7 @@ Module CommonCode
             sCategorylist = Mid(GetQueryParam("categoryList", gFragment), 15)
             gretCategories = sCategorylist.Split(",")
             'Extract rejected stocks
-            sRejectedlist = Mid(GetQueryParam("disallowedItems", gFragment), 19)
+            sRejectedlist = Mid(GetQueryParam("disallowedItems", gFragment), 18)
             gretRejected = sRejectedlist.Split(",")
             ' Only the last category in the list is remembered. It must be a number that
             ' appears among the gSeriesCategory values, otherwise First throws. An empty last

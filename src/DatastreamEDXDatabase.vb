@@ -483,10 +483,9 @@ Public Class DatastreamEDXDatabase
                 LogToFile(proc, "Merging extended attributes for " & objectId)
 
                 ' Array.Copy treats both 2-D arrays as flat row-major sequences, so name/value
-                ' pairs stay paired. Example: 9x2 attr (18) and 8x2 extension (16) give a 34x2
-                ' array where rows 0 to 8 and 9 to 16 are filled and the remaining rows stay
-                ' Nothing.
-                Dim tmpStrArr(attr.Length + gExtendedArray.Length - 1, 1) As String
+                ' pairs stay paired. Example: 10x2 attr and 8x2 extension give an 18x2 array,
+                ' with attr in rows 0 to 9 and the extension in rows 10 to 17.
+                Dim tmpStrArr(attr.GetLength(0) + gExtendedArray.GetLength(0) - 1, 1) As String
                 Array.Copy(attr, tmpStrArr, attr.Length)
                 Array.Copy(gExtendedArray, 0, tmpStrArr, attr.Length, gExtendedArray.Length)
                 attr = tmpStrArr
