@@ -14,7 +14,7 @@ Public Class DswsServer
     End Sub
 
     Public Sub New(port As Integer)
-        data = XElement.Load(IO.Path.Combine(IO.Path.GetDirectoryName(GetType(DswsServer).Assembly.Location), "dsws-data.xml"))
+        data = XElement.Load(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "dsws-data.xml"))
         listener.Prefixes.Add("http://127.0.0.1:" & port & "/")
         listener.Start()
         Dim worker As New Threading.Thread(AddressOf Listen)
