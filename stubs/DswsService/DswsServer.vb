@@ -3,6 +3,8 @@
 ' from the accounts and series in dsws-data.xml beside it. Start it with the port as argument.
 Public Class DswsServer
 
+    Private Const InvalidCode As String = "$$""ER"", E100, INVALID CODE OR EXPRESSION ENTERED, "
+    Private Const NoData As String = "$$""ER"", 2380, NO DATA AVAILABLE"
     Private ReadOnly data As XElement
     Private ReadOnly listener As New HttpListener
     Private ReadOnly tokens As New HashSet(Of String)
@@ -82,6 +84,10 @@ Public Class DswsServer
         Return data.Elements("series").FirstOrDefault(Function(s) s.@code = code)
     End Function
 
+    Private Function FindField(series As XElement, name As String) As XElement
+        Return series.Elements("field").FirstOrDefault(Function(f) f.@name = name)
+    End Function
+
     ' One value per requested datatype and code, in the order asked.
     Private Function Snapshot(codes() As String, datatypes As List(Of String)) As XElement
         Return <DSGetDataResponse>
@@ -103,8 +109,8 @@ Public Class DswsServer
 
     Private Function FieldValue(code As String, datatype As String) As XElement
         Dim series As XElement = FindSeries(code)
-        If series Is Nothing Then Return SymbolValue(code, "", "Error", "$$""ER"", E100, INVALID CODE OR EXPRESSION ENTERED, " & code)
-        Dim field As XElement = series.Elements("field").FirstOrDefault(Function(f) f.@name = datatype)
+        If series Is Nothing Then Return SymbolValue(code, "", "Error", InvalidCode & code)
+        Dim field As XElement = FindField(series, datatype)
         If field Is Nothing Then Return SymbolValue(code, "", "Error", "DATATYPE_NOT_FOUND")
         Dim number As Double, day As Date
         If Double.TryParse(field.Value, Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, number) Then
@@ -160,7 +166,7 @@ Public Class DswsServer
         If text = "" Then Return If(isEnd, latestDate, firstDate)
         If text = "BDATE" Then
             Dim baseDate As Date
-            Return If(Date.TryParse(series.Elements("field").FirstOrDefault(Function(f) f.@name = "BDATE")?.Value, Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.None, baseDate), baseDate, firstDate)
+            Return If(Date.TryParse(FindField(series, "BDATE")?.Value, Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.None, baseDate), baseDate, firstDate)
         End If
         If text = "LATESTDATE" Then Return latestDate
         If Integer.TryParse(text.Substring(0, text.Length - 1), count) AndAlso "DWMQY".Contains(text.Substring(text.Length - 1)) Then
@@ -174,13 +180,13 @@ Public Class DswsServer
     ' before it.
     Private Function TimeSeries(code As String, datatype As String, frequency As String, startText As String, endText As String) As XElement
         Dim series As XElement = FindSeries(code)
-        If series Is Nothing Then Return SeriesError(code, "$$""ER"", E100, INVALID CODE OR EXPRESSION ENTERED, " & code)
+        If series Is Nothing Then Return SeriesError(code, InvalidCode & code)
         Dim observations = series.Elements("obs").Select(Function(o) New KeyValuePair(Of Date, String)(Date.Parse(o.@date, Globalization.CultureInfo.InvariantCulture), o.Value)).ToList()
-        If observations.Count = 0 Then Return SeriesError(code, "$$""ER"", 2380, NO DATA AVAILABLE")
+        If observations.Count = 0 Then Return SeriesError(code, NoData)
         If frequency = "" Then frequency = series.@freq
         Dim endDate As Date = ResolveDate(endText, series, observations.First.Key, observations.Last.Key, observations.Last.Key, True)
         Dim startDate As Date = ResolveDate(startText, series, observations.First.Key, observations.Last.Key, endDate, False)
-        If Not observations.Any(Function(o) o.Key >= startDate AndAlso o.Key <= endDate) Then Return SeriesError(code, "$$""ER"", 2380, NO DATA AVAILABLE")
+        If Not observations.Any(Function(o) o.Key >= startDate AndAlso o.Key <= endDate) Then Return SeriesError(code, NoData)
 
         Dim dates As New List(Of Date)
         Dim i As Integer = 0
@@ -202,7 +208,6 @@ Public Class DswsServer
                      Let before = observations.Where(Function(o) o.Key <= d)
                      Select New XElement(GetXmlNamespace() + element, If(before.Any, before.Last.Value, If(type = "DoubleArray", "NaN", "")))
 
-        Dim currency As String = If(series.Elements("field").FirstOrDefault(Function(f) f.@name = "DS.CURR")?.Value, "")
         Return <DSGetDataResponse>
                    <DataResponse>
                        <AdditionalResponses>
@@ -214,19 +219,12 @@ Public Class DswsServer
                        <DataTypeValues>
                            <DSDataTypeResponseValue>
                                <DataType><%= datatype %></DataType>
-                               <SymbolValues>
-                                   <DSSymbolResponseValue>
-                                       <Currency><%= currency %></Currency>
-                                       <Symbol><%= code %></Symbol>
-                                       <Type><%= type %></Type>
-                                       <Value><%= values %></Value>
-                                   </DSSymbolResponseValue>
-                               </SymbolValues>
+                               <SymbolValues><%= SymbolValue(code, FindField(series, "DS.CURR")?.Value, type, values) %></SymbolValues>
                            </DSDataTypeResponseValue>
                        </DataTypeValues>
                        <Dates><%= From d In dates Select <dateTime><%= d.ToString("yyyy-MM-ddT00:00:00") %></dateTime> %></Dates>
                        <SymbolNames>
-                           <DSStringKVPair><Key><%= code %></Key><Value><%= series.Elements("field").FirstOrDefault(Function(f) f.@name = "NAME")?.Value %></Value></DSStringKVPair>
+                           <DSStringKVPair><Key><%= code %></Key><Value><%= FindField(series, "NAME")?.Value %></Value></DSStringKVPair>
                        </SymbolNames>
                    </DataResponse>
                </DSGetDataResponse>
@@ -240,7 +238,7 @@ Public Class DswsServer
         Dim rows As New Text.StringBuilder
         For Each series As XElement In data.Elements("series").OrderBy(Function(s) If(s.@category = navCategory, 0, 1))
             rows.AppendFormat("<tr><td><input type=""checkbox"" name=""pick"" value=""{0}"" data-category=""{1}""></td><td>{0}</td><td>{2}</td></tr>",
-                              Web.HttpUtility.HtmlEncode(series.@code), series.@category, Web.HttpUtility.HtmlEncode(series.Elements("field").FirstOrDefault(Function(f) f.@name = "NAME")?.Value))
+                              Web.HttpUtility.HtmlEncode(series.@code), series.@category, Web.HttpUtility.HtmlEncode(FindField(series, "NAME")?.Value))
         Next
         Return "<html><head><title>Series Lookup</title><script>" &
                "function ok() {" &
