@@ -190,10 +190,11 @@ Public Class DswsServer
 
         Dim dates As New List(Of Date)
         Dim i As Integer = 0
-        While Shift(startDate, frequency, i) <= endDate
-            Dim periodDate As Date = Shift(startDate, frequency, i)
+        Dim periodDate As Date = startDate
+        While periodDate <= endDate
             If frequency <> "D" OrElse (periodDate.DayOfWeek <> DayOfWeek.Saturday AndAlso periodDate.DayOfWeek <> DayOfWeek.Sunday) Then dates.Add(periodDate)
             i += 1
+            periodDate = Shift(startDate, frequency, i)
         End While
 
         ' The type follows the stored observations: numbers, dates, or text.
