@@ -188,8 +188,9 @@ Module CommonCode
         Catch ex As WebException
             LogToFile(sProcedure, "Extract response exception: " & ex.Message)
             ' The status is recognised from the text of the exception message, not from the
-            ' response status code.
-            If ex.Message.ToLower.Contains("404") Or ex.Message.ToLower.Contains("could not be resolved") Then
+            ' response status code. A failure without any response, such as a timeout or a
+            ' refused connection, is reported as a connection failure.
+            If ex.Message.ToLower.Contains("404") Or ex.Message.ToLower.Contains("could not be resolved") Or ex.Response Is Nothing Then
                 LogToFile(sProcedure, "Login page can't be found so throwing Error.")
                 Throw New COMException(vbCr & vbCr & "Unable to connect to Datastream. " & vbCr & "Please check your network connectivity to " & vbCr & vbCr & gProtocol & gSERVERADDRESS, -2147219381)
             ElseIf ex.Message.ToLower.Contains("407") Then
@@ -747,14 +748,15 @@ Module CommonCode
         data.Write(JsonStaticDataRequest, 0, JsonStaticDataRequest.Length)
         data.Close()
         LogToFile(sProcedure, "Submit Data Request..")
-        ' Handled as in get_rest_token: 404, 407 and 417 are raised as COMException, 503 and
-        ' 504 get one retry, and anything else continues with the error response body.
+        ' Handled as in get_rest_token: 404, 407, 417 and no response at all are raised as
+        ' COMException, 503 and 504 get one retry, and anything else continues with the error
+        ' response body.
         Try
             LogToFile(sProcedure, "Extract response...")
             response = TryCast(request.GetResponse(), HttpWebResponse)
         Catch ex As WebException
             LogToFile(sProcedure, "Extract response exception: " & ex.Message)
-            If ex.Message.ToLower.Contains("404") Or ex.Message.ToLower.Contains("could not be resolved") Then
+            If ex.Message.ToLower.Contains("404") Or ex.Message.ToLower.Contains("could not be resolved") Or ex.Response Is Nothing Then
                 LogToFile(sProcedure, "Data page can't be found so throwing Error.")
                 Throw New COMException(vbCr & vbCr & "Unable to connect to Datastream. " & vbCr & "Please check your network connectivity to " & vbCr & vbCr & gProtocol & gSERVERADDRESS, -2147219381)
             ElseIf ex.Message.ToLower.Contains("407") Then
@@ -1269,7 +1271,7 @@ Module CommonCode
             response = TryCast(request.GetResponse(), HttpWebResponse)
         Catch ex As WebException
             LogToFile(sProcedure, "Extract response exception: " & ex.Message)
-            If ex.Message.ToLower.Contains("404") Or ex.Message.ToLower.Contains("could not be resolved") Then
+            If ex.Message.ToLower.Contains("404") Or ex.Message.ToLower.Contains("could not be resolved") Or ex.Response Is Nothing Then
                 LogToFile(sProcedure, "Data page can't be found so throwing Error.")
                 Throw New COMException(vbCr & vbCr & "Unable to connect to Datastream. " & vbCr & "Please check your network connectivity to " & vbCr & vbCr & gProtocol & gSERVERADDRESS, -2147219381)
             ElseIf ex.Message.ToLower.Contains("407") Then

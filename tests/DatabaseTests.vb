@@ -40,6 +40,10 @@ Public Class DatabaseTests
 
         Dim failure = Assert.Throws(Of COMException)(Sub() database.ReadObject("NOSUCH", "M 2015-01-01 2015-12-31", attr, vals, ids))
         Assert.Contains("INVALID CODE OR EXPRESSION ENTERED, NOSUCH", failure.Message)
+
+        gSERVERADDRESS = "127.0.0.1:" & DroppingPort()
+        failure = Assert.Throws(Of COMException)(Sub() database.ReadObject("ECOCPI", "M 2015-01-01 2015-12-31", attr, vals, ids))
+        Assert.Contains("Unable to connect to Datastream.", failure.Message)
     End Sub
 
     <Fact>
@@ -84,6 +88,10 @@ Public Class DatabaseTests
         Assert.Throws(Of COMException)(Sub() database.ReadObject("EQACME", "D 2016-01-04 2016-01-08", attr, vals, ids))
         Assert.Null(vals)
         Assert.False(IO.File.Exists(TokenFile))
+
+        gSERVERADDRESS = "127.0.0.1:" & DroppingPort()
+        Dim failure = Assert.Throws(Of COMException)(Sub() database.ReadObject("EQACME", "D 2016-01-04 2016-01-08", attr, vals, ids))
+        Assert.Contains("Unable to connect to Datastream.", failure.Message)
     End Sub
 
     <Fact>
@@ -119,5 +127,9 @@ Public Class DatabaseTests
         database.ReadObjectAttributes("ECOCPI", "", attr)
         Assert.Equal("Category=Economic Series, FullName=UTOPIA CONSUMER PRICES INDEX, Start_Date=2014-01-01, Latest_Update=2018-01-15, Country=UTOPIA, Currency=, Periodicity=MONTHLY, Start=2014-01-01, End=2018-01-15, Freq=M, " &
                      "Adjustment=SA, Conversion=AVG, Source=UTOPIA STATISTICS OFFICE, Frequency=MONTHLY, Discontinued?=NO, Primary Classification=PRICES, Secondary Classification=CONSUMER PRICES, Unit=INDEX", Table(attr))
+
+        gSERVERADDRESS = "127.0.0.1:" & DroppingPort()
+        Dim failure = Assert.Throws(Of COMException)(Sub() database.ReadObjectAttributes("EQOTHER", "", attr))
+        Assert.Contains("Unable to connect to Datastream.", failure.Message)
     End Sub
 End Class

@@ -31,6 +31,22 @@ Friend Module TestHost
         Return manager
     End Function
 
+    ' A port of this machine where every connection is dropped without an answer, as when the
+    ' network fails after connecting.
+    Friend Function DroppingPort() As Integer
+        Dim listener As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        listener.Start()
+        Dim worker As New Threading.Thread(Sub()
+                                               While True
+                                                   Using client = listener.AcceptTcpClient()
+                                                       client.GetStream().Read(New Byte(4095) {}, 0, 4096)
+                                                   End Using
+                                               End While
+                                           End Sub) With {.IsBackground = True}
+        worker.Start()
+        Return CType(listener.LocalEndpoint, Net.IPEndPoint).Port
+    End Function
+
     Friend Function OpenDatabase(user As String, password As String) As IDatabase
         Return StartManager("").OpenDb("DatastreamEDX", OpenCreateMode.OpenExisting, ReadWriteMode.ReadOnlyAccess, "", user, password)
     End Function
