@@ -300,12 +300,12 @@ Public Class DatastreamEDXDatabase
         ' requested and returned frequency.
         Dim sOriginalSeries As String = gTimeSeriesDataRange(0)
 
-        ' Only first letters A, D, W, M and Q are recognised; A becomes Y. Any other first letter
-        ' leaves the frequency empty.
+        ' Only first letters A, D, W, M, Q and Y are recognised; A becomes Y. Any other first
+        ' letter leaves the frequency empty.
         Select Case Left(gTimeSeriesDataRange(0), 1)
             Case "A" 'convert to Year, for DSWS
                 gTimeSeriesDataRange(0) = "Y"
-            Case "D", "W", "M", "Q"
+            Case "D", "W", "M", "Q", "Y"
                 gTimeSeriesDataRange(0) = Left(gTimeSeriesDataRange(0), 1)
             Case Else
                 gTimeSeriesDataRange(0) = ""

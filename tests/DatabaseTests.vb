@@ -27,6 +27,10 @@ Public Class DatabaseTests
         database.ReadObject("ECOCPI~:2016", "M 2015-01-01 2015-12-31", attr, vals, ids)
         Assert.Equal(13, vals.Length)
         Assert.Equal(Of Object)("2016-01-01", ids(12))
+
+        database.ReadObject("ECOCPI~Y~2015", "M 2015-01-01 2017-12-31", attr, vals, ids)
+        Assert.Equal({"2015-01-01", "2016-01-01", "2017-01-01"}, ids)
+        Assert.Contains("Freq=Y, obs=3,", Table(attr))
     End Sub
 
     <Fact>
