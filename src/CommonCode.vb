@@ -1644,6 +1644,9 @@ Module CommonCode
 
                     'Work days handles the increased overid for the added number of saturdays and sundays on dail
                     If gTimeSeriesDataRange(0).ToUpper = "D" Then lIntervals = Work_Days(gTimeSeriesDataRange(1), gTimeSeriesDataRange(2))
+                    ' A range holding no period, such as a weekend at "D", still gets the row
+                    ' that labels the placeholder.
+                    If lIntervals < 1 Then lIntervals = 1
                     LogToFile(sProcedure, "Number of calculated observations: " & lIntervals.ToString & " at frequency: " & gTimeSeriesDataRange(0).ToUpper)
                     ' Sized to lIntervals + 1 rows, but the loop fills only lIntervals of
                     ' them. Example with 3: ("NO DATA AVAILABLE", "#N/A"), (2, "#N/A"), (3,

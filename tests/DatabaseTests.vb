@@ -42,6 +42,10 @@ Public Class DatabaseTests
         Assert.Contains("Start_date=1990-01-01, end=1990-06-30, Freq=M, obs=6,", Table(attr))
         Assert.Contains("remarks=DatastreamEDX import responded: NO DATA AVAILABLE", Table(attr))
 
+        database.ReadObject("ECOCPI", "D 1990-01-06 1990-01-07", attr, vals, ids)
+        Assert.Equal({"#N/A"}, vals)
+        Assert.Contains("Start_date=1990-01-06, end=1990-01-07, Freq=D5, obs=1,", Table(attr))
+
         Dim failure = Assert.Throws(Of COMException)(Sub() database.ReadObject("NOSUCH", "M 2015-01-01 2015-12-31", attr, vals, ids))
         Assert.Contains("INVALID CODE OR EXPRESSION ENTERED, NOSUCH", failure.Message)
 
