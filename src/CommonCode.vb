@@ -537,6 +537,8 @@ Module CommonCode
             Catch e As Exception
                 LogToFile(sProcedure, "token file exception: " & e.Message)
                 RefreshToken()
+                ' Refreshed already, so the expiry check below does not refresh a second time.
+                dExpiry = Date.MaxValue
             End Try
         End If
         'Check if token has expired
@@ -1570,7 +1572,7 @@ Module CommonCode
                                 If sDataValueDate = "" Then
                                     'We have no data to report so make returned value null#N/A
                                     sDataValueDate = gDefaultNAString
-                                ElseIf DateTime.TryParseExact(sDataValueDate, "yyyy-MM-ddThh:mm:ss", System.Globalization.CultureInfo.InvariantCulture, System.Globalization.DateTimeStyles.None, sDecodedDate) OrElse _
+                                ElseIf DateTime.TryParseExact(sDataValueDate, "yyyy-MM-ddTHH:mm:ss", System.Globalization.CultureInfo.InvariantCulture, System.Globalization.DateTimeStyles.None, sDecodedDate) OrElse _
                                 DateTime.TryParseExact(sDataValueDate, "yyyy-MM-dd", System.Globalization.CultureInfo.InvariantCulture, System.Globalization.DateTimeStyles.None, sDecodedDate) Then
                                     'If the returned data is a date then use the short date format to write to the cell by stripping time form the returned string
                                     sDataValueDate = sDecodedDate.Date
@@ -1806,9 +1808,8 @@ Module CommonCode
         Work_Days = 0
         'Loop to determine the number of workdays in the partial week
         While (Not WD > EndDate)
-            ' The weekend test compares the culture-formatted day abbreviation with "Sun" and
-            ' "Sat".
-            If Not ((Format(WD, "ddd") = "Sun") Or (Format(WD, "ddd") = "Sat")) Then
+            ' The weekend test uses the day number, which does not depend on the culture.
+            If Not ((Weekday(WD) = vbSunday) Or (Weekday(WD) = vbSaturday)) Then
                 Work_Days = Work_Days + 1 'Ad another workday
             End If
             WD = DateAdd("d", 1, WD)

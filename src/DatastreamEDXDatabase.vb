@@ -94,7 +94,7 @@ Public Class DatastreamEDXDatabase
     Public Sub ReadObject(ByVal objectId As String, ByVal destFreqInfo As String, ByRef attr As Object, ByRef vals As Object, ByRef ids As Object) Implements EViewsEdx.IDatabase.ReadObject
 
         Dim doExpression As Boolean 'set to false if we are recognising datatypes (expression identifiers)
-        Dim dateFormats As String() = {"yyyy-MM-dd", "yyyy-M-dd", "yyyy-MM-d", "yyyy-m-d", "yyyy"}
+        Dim dateFormats As String() = {"yyyy-MM-dd", "yyyy-M-dd", "yyyy-MM-d", "yyyy-M-d", "yyyy"}
         Dim freqTypes As String() = {"D", "W", "M", "Q", "Y"}
 
         Dim sAcceptableElements As String = ""
@@ -194,7 +194,7 @@ Public Class DatastreamEDXDatabase
                 ' Chars(Length - 1) calls below never see an empty string.
                 If s.Length = 1 Then
                     If freqTypes.Contains(s.ToUpper) Then
-                        FreqParameter = s
+                        FreqParameter = s.ToUpper
                     End If
                 ElseIf s.IndexOf("=") = 0 Or s.ToLower = "" Or s.ToLower = "rep" Or s.ToLower = "ohlcv" Or s.ToLower = "perf" Or s.ToLower = "perfli" Or s.ToLower = "xref" Or s.ToLower = "list" _
                     Or Mid(s.ToLower, 1, 2) = "aa" Or Mid(s.ToLower, 1, 3) = "na=" Then
