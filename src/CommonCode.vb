@@ -17,8 +17,8 @@ Module CommonCode
     ''' </summary>
     Friend Const gEDXVersion As String = "DatastreamEDX_4.0.7"
     ''' <summary>
-    ''' Token requests append their query to this path; the GetData requests spell the same path
-    ''' out in full.
+    ''' Token requests append their query to this path, and the GetData requests append
+    ''' "GetData".
     ''' </summary>
     Friend Const gDSWSURL As String = "/dswsclient/V1/DSService.svc/rest/" 'REST version URL path
     ''' <summary>
@@ -726,7 +726,7 @@ Module CommonCode
 
         'Build the request url
         LogToFile(sProcedure, "Entry")
-        sURL = gProtocol & gSERVERADDRESS & "/dswsclient/V1/DSService.svc/rest/GetData"
+        sURL = gProtocol & gSERVERADDRESS & gDSWSURL & "GetData"
         Dim xmlDataRequest As New XmlDocument, _
             xmlResponse As XmlDocument, _
             RequestRoot As XmlNode
@@ -1249,7 +1249,7 @@ Module CommonCode
         GetTimeSeriesData_Rest_Post = False
         LogToFile(sProcedure, "Entry")
         'Build the request url
-        sURL = gProtocol & gSERVERADDRESS & "/dswsclient/V1/DSService.svc/rest/GetData"
+        sURL = gProtocol & gSERVERADDRESS & gDSWSURL & "GetData"
         Dim xmlDataRequest As New XmlDocument
         Dim RequestRoot As XmlNode
         'Apply the token to the xmldoucment before populating the data request fields

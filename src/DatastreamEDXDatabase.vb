@@ -336,7 +336,7 @@ Public Class DatastreamEDXDatabase
         ' With UBound 10 this holds 10 values, rows 0 to 9, and row 10 is never read.
         ReDim vals(UBound(gTimeSeriesInfoArray, 1) - 1)
 
-        If gTimeSeriesInfoArray(0, 0).ToLower <> "NO DATA AVAILABLE".ToLower Then
+        If gTimeSeriesInfoArray(0, 0).ToLower <> gNODATA.ToLower Then
             ReDim ids(UBound(gTimeSeriesInfoArray, 1) - 1)
         Else
             'leave the ids array as nothing (null) and then eviews will know that there is no data returned - this may be 
@@ -367,10 +367,10 @@ Public Class DatastreamEDXDatabase
         attrs(0, 0) = "Start_date"
         ' When no data came back, the requested start and end are reported instead of returned
         ' dates.
-        attrs(0, 1) = IIf(gTimeSeriesInfoArray(0, 0) = "NO DATA AVAILABLE", gTimeSeriesDataRange(1), gTimeSeriesInfoArray(0, 0))
+        attrs(0, 1) = IIf(gTimeSeriesInfoArray(0, 0) = gNODATA, gTimeSeriesDataRange(1), gTimeSeriesInfoArray(0, 0))
         attrs(1, 0) = "end"
         ' The last data row is UBound - 1, matching the loop that fills vals.
-        attrs(1, 1) = IIf(gTimeSeriesInfoArray(0, 0) = "NO DATA AVAILABLE", gTimeSeriesDataRange(2), gTimeSeriesInfoArray(UBound(gTimeSeriesInfoArray, 1) - 1, 0))
+        attrs(1, 1) = IIf(gTimeSeriesInfoArray(0, 0) = gNODATA, gTimeSeriesDataRange(2), gTimeSeriesInfoArray(UBound(gTimeSeriesInfoArray, 1) - 1, 0))
         attrs(2, 0) = "Freq"
         ' A daily frequency is reported to the host as "D5". Other frequencies are passed
         ' upper-cased.
@@ -397,7 +397,7 @@ Public Class DatastreamEDXDatabase
         Next
 
         attrs(7, 0) = "remarks"
-        If gTimeSeriesInfoArray(0, 0).ToLower = "NO DATA AVAILABLE".ToLower Then
+        If gTimeSeriesInfoArray(0, 0).ToLower = gNODATA.ToLower Then
             attrs(7, 1) = "DatastreamEDX import responded: NO DATA AVAILABLE"
         Else
             ' These two were set equal before the data request, so the base-frequency remark
@@ -444,7 +444,7 @@ Public Class DatastreamEDXDatabase
 
             'the series is not cached, so add it to the list and re-extract the basic data
             LogToFile(proc, "Cannot build attributes for " & objectId & " (NOT CACHED). Re-extract basic data")
-            gStaticDatatypes = "TYPE;NAME;BDATE;TIME;DS.CURR;GEOGN;ID;LCDATE;ESFREQ"
+            gStaticDatatypes = gBASICDATATYPES
             gStaticSeries = Join(gretCodes, ",") & "," & objectId
             gretCodes = Split(gStaticSeries, ",")
             ' Adds an empty category so gretCategories stays index-aligned with gretCodes.
@@ -563,7 +563,7 @@ Public Class DatastreamEDXDatabase
                     'if the code is different, and there are returned codes then re-extract the basic data.
                     'only reset the array and re-get the data in the case where there is a code change.
                     LogToFile(proc, "New series returned so re-extract basic data")
-                    gStaticDatatypes = "TYPE;NAME;BDATE;TIME;DS.CURR;GEOGN;ID;LCDATE;ESFREQ"
+                    gStaticDatatypes = gBASICDATATYPES
                     gStaticSeries = Join(gretCodes, ",")
                     gExtendedOutput = False
                     GetDSWSStaticData()

@@ -218,7 +218,7 @@ Public Class DatastreamEDXDatabaseManager
 
             ' WriteAllText truncates any earlier log before the first entry is written.
             If name.ToLower() = "debug" And option_value.ToLower() = "on" Then ' Write a new file, so the log is clean and obvious
-                File.WriteAllText(Path.Combine(Path.GetTempPath, "DatastreamEDX.log"), Now.ToString + " [" + mFunc.ToUpper + "] Debug File Created." + vbCrLf)
+                File.WriteAllText(Path.Combine(Path.GetTempPath, gLOGFILE), Now.ToString + " [" + mFunc.ToUpper + "] Debug File Created." + vbCrLf)
                 gDEBUG = True
                 LogToFile(mFunc, "DatastreamEDX version: " + gDatastreamEDXVersion)
                 LogToFile(mFunc, "Debug override detected")
@@ -227,7 +227,7 @@ Public Class DatastreamEDXDatabaseManager
             If name.ToLower() = "debugnodata" And option_value.ToLower() = "on" Then
                 gDEBUGNODATA = True
                 If Not gDEBUG Then
-                    File.WriteAllText(Path.Combine(Path.GetTempPath, "DatastreamEDX.log"), Now.ToString + " [" + mFunc.ToUpper + "] Debug File Created." + vbCrLf)
+                    File.WriteAllText(Path.Combine(Path.GetTempPath, gLOGFILE), Now.ToString + " [" + mFunc.ToUpper + "] Debug File Created." + vbCrLf)
                     gDEBUG = True
                     LogToFile(mFunc, "DatastreamEDX version: " + gDatastreamEDXVersion)
                 End If
