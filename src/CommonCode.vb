@@ -166,7 +166,6 @@ Module CommonCode
             , response As HttpWebResponse = Nothing, _
             reader As IO.StreamReader, _
             data As Stream, _
-            soapResult As String, _
             sResponse As String, _
             token As String, _
             sExpiry As String, _
@@ -224,8 +223,7 @@ Module CommonCode
         LogToFile(sProcedure, "Process response")
         data = response.GetResponseStream()
         reader = New IO.StreamReader(data)
-        soapResult = reader.ReadToEnd()
-        sResponse = soapResult
+        sResponse = reader.ReadToEnd()
         reader.Close()
         response.Close()
         'We have a response so process
@@ -281,7 +279,6 @@ Module CommonCode
             Space As String, _
             I As Long, _
             Replacements() As String = {""}, _
-            CharCodeNum As Integer, _
             sProcedure As String = "Encode Data"
 
         LogToFile(sProcedure, "Entry")
@@ -308,8 +305,7 @@ Module CommonCode
         For I = 1 To StringLen
             [Char] = Mid$(StringVal, I, 1)
             CharCode = Asc([Char])
-            CharCodeNum = CharCode
-            Select Case CharCodeNum
+            Select Case CharCode
                 Case Asc("a") To Asc("z"), _
                      Asc("A") To Asc("Z"), _
                      Asc("0") To Asc("9"), _
@@ -532,7 +528,7 @@ Module CommonCode
                 ' Adding 7 skips "expiry=" (7 characters). CDate reads the text with the
                 ' current culture, the same culture RefreshToken used when it wrote the value.
                 gTokenExpiry = CDate(Mid(sToken, InStr(sToken, "expiry") + 7))
-                dExpiry = Date.Parse(gTokenExpiry)
+                dExpiry = gTokenExpiry
                 LogToFile(sProcedure, "Token extracted. Time remaining=" & (dExpiry - Date.Now).ToString)
             Catch e As Exception
                 LogToFile(sProcedure, "token file exception: " & e.Message)
@@ -721,7 +717,6 @@ Module CommonCode
             response As HttpWebResponse = Nothing, _
             reader As IO.StreamReader, _
             sResponse As String, _
-            soapResult As String, _
             sURL As String
 
         'Build the request url
@@ -788,8 +783,7 @@ Module CommonCode
         LogToFile(sProcedure, "Process POST response")
         data = response.GetResponseStream()
         reader = New IO.StreamReader(data)
-        soapResult = reader.ReadToEnd()
-        sResponse = soapResult
+        sResponse = reader.ReadToEnd()
         reader.Close()
         response.Close()
         xmlResponse = New XmlDocument
@@ -1031,7 +1025,7 @@ Module CommonCode
         'Purpose :  Populates the data request body
         'Inputs :   gStaticSeries, gStaticDatatypes
         'Returns :  XmlNode DataRequestNode
-        Dim sDataTypeItem As Object, _
+        Dim sDataTypeItem As String, _
             DataType As XmlNode, _
             DataTypes As XmlNode, _
             sProcedure As String = "Create Data Request", _
@@ -1054,7 +1048,7 @@ Module CommonCode
         LogToFile(sProcedure, "Datatype split character detected: " & DtypeSeparator)
         For Each sDataTypeItem In Split(gStaticDatatypes, DtypeSeparator)
             Dim dataTypeNode As XmlNode = DataType.CloneNode(True)
-            dataTypeNode.SelectSingleNode("./*[local-name()='Value']").InnerText = CStr(sDataTypeItem).ToUpper
+            dataTypeNode.SelectSingleNode("./*[local-name()='Value']").InnerText = sDataTypeItem.ToUpper
             DataTypes.AppendChild(dataTypeNode)
         Next
         'Populate Date block of XML
@@ -1242,7 +1236,6 @@ Module CommonCode
         Dim docReaderStream As Stream
         Dim docReader As IO.StreamReader
         Dim docResponseContent As String
-        Dim docResponseStream As String
 
         ' False is the default result for every path that does not reach
         ' InterpretTimeSeriesDataResponse.
@@ -1308,17 +1301,16 @@ Module CommonCode
         Try
             docReader = New IO.StreamReader(docReaderStream)
             docResponseContent = docReader.ReadToEnd
-            docResponseStream = docResponseContent
             LogToFile(sProcedure, "POST response stream read complete")
             docReader.Close()
             response.Close()
             docReaderStream.Flush()
             Try
-                docResponse.LoadXml(docResponseStream)
+                docResponse.LoadXml(docResponseContent)
             Catch e As Exception
                 LogToFile(sProcedure, "Time Series POST response XML Load failure: " & e.Message)
                 alertUser("Time Series POST response XML Load failure: " & vbCr & e.Message & vbCr & vbCr & "Please enable and check your log file for more detail.")
-                LogToFile(sProcedure, "Time Series POST response XML failing XML:" & vbCr & docResponseStream)
+                LogToFile(sProcedure, "Time Series POST response XML failing XML:" & vbCr & docResponseContent)
                 LogToFile(sProcedure, "Exit")
                 gErrorDetail = "Failure loading returned Time Series POST XML"
                 Exit Function
@@ -1353,7 +1345,7 @@ Module CommonCode
         'Inputs :   gTimeSeriesExpressions, gTimeSeriesProperties, gTimeSeriesDatarange
         'Returns :  XmlNode DataRequestNode
 
-        Dim sExpressionItem As Object, _
+        Dim sExpressionItem As String, _
             sPropertyItem As Object, _
             sProcedure As String = "Create Time Series Request", _
             FullDataType As XmlNode, _
@@ -1378,8 +1370,8 @@ Module CommonCode
         LogToFile(sProcedure, "Expression split character detected: " & ExprSeparator)
         For Each sExpressionItem In Split(gTimeSeriesExpressions, ExprSeparator)
             Dim dataTypeNode As XmlNode = FullDataType.CloneNode(True)
-            dataTypeNode.SelectSingleNode("./*[local-name()='Value']").InnerText = CStr(sExpressionItem).ToUpper
-            LogToFile(sProcedure, "Request Datatype: " & CStr(sExpressionItem).ToUpper)
+            dataTypeNode.SelectSingleNode("./*[local-name()='Value']").InnerText = sExpressionItem.ToUpper
+            LogToFile(sProcedure, "Request Datatype: " & sExpressionItem.ToUpper)
             DataTypes.AppendChild(dataTypeNode)
         Next
         'Populate Date block of XML

@@ -182,8 +182,8 @@ Public Class DatastreamEDXDatabase
             Dim FreqParameter As String = ""
             Dim StartDateParameter As String = ""
             Dim EndDateParameter As String = ""
-            Dim TestCode = New Integer
-            Dim TestDate = New Date
+            Dim TestCode As Integer
+            Dim TestDate As Date
 
             'check the primary fields if any have an expression string then check the array for dates and frequency parameters
             For Each s As String In incomingExpression
@@ -252,10 +252,7 @@ Public Class DatastreamEDXDatabase
                         ' are ignored.
                         If freqTypes.Contains(s.Chars(s.Length - 1).ToString.ToUpper) Then
                             'a number followed by a frequency character is a relative start date, anything else is part of the datatype string
-                            Dim strTest As String = Mid(s, 1, s.Length - 1)
-                            TestCode = 0
-
-                            If Integer.TryParse(strTest, TestCode) Then
+                            If Integer.TryParse(Mid(s, 1, s.Length - 1), TestCode) Then
                                 StartDateParameter = s
                             End If
 
@@ -471,7 +468,7 @@ Public Class DatastreamEDXDatabase
             gStaticDatatypes = "EADJ;ECONV;ESRCE;ESFREQ;DISC;EPCLS;ESCLS;ESUNT"
             ' Reached only when the category key paired with this code's category contains
             ' "economics". First throws if gSeriesCategory has no entry with that value.
-            gStaticSeries = objectId.ToString
+            gStaticSeries = objectId
             gExtendedOutput = True
             gExtendedElement = 0
 

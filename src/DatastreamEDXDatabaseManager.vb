@@ -165,7 +165,7 @@ Public Class DatastreamEDXDatabaseManager
 
         Dim _assembly As Assembly = Assembly.GetExecutingAssembly()
         Dim fileVersionInfo As FileVersionInfo = FileVersionInfo.GetVersionInfo(_assembly.Location)
-        gDatastreamEDXVersion = fileVersionInfo.FileVersion.ToString()
+        gDatastreamEDXVersion = fileVersionInfo.FileVersion
 
         Dim mFunc As String = "SetPreferences"
 

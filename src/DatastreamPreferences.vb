@@ -3,7 +3,6 @@ Imports System.Windows.Forms
 Public Class DatastreamPreferences
 
     Private Sub cmdSetPrefs_Click(sender As System.Object, e As System.EventArgs) Handles cmdSetPrefs.Click
-        Dim mfunc As String = "Set Preferences"
         ' A modal form is not disposed by Close, so the caller can still read cmbCategory after
         ' ShowDialog returns OK.
         Me.DialogResult = Windows.Forms.DialogResult.OK
