@@ -710,7 +710,7 @@ Module CommonCode
         'Returns:   None
 
         Dim sProcedure As String = "GetStaticData_POST", _
-            JsonStaticDataRequest As Byte(), _
+            StaticDataRequestBody As Byte(), _
             request As HttpWebRequest, _
             data As Stream, _
             utf8 As UTF8Encoding, _
@@ -739,10 +739,10 @@ Module CommonCode
         request.Accept = "application/xml"
         request.ProtocolVersion = IIf(gUseHttp10, HttpVersion.Version10, HttpVersion.Version11)
         utf8 = New UTF8Encoding()
-        JsonStaticDataRequest = utf8.GetBytes(xmlDataRequest.OuterXml)
+        StaticDataRequestBody = utf8.GetBytes(xmlDataRequest.OuterXml)
         ' The body must be written and its stream closed before GetResponse sends the request.
         data = request.GetRequestStream
-        data.Write(JsonStaticDataRequest, 0, JsonStaticDataRequest.Length)
+        data.Write(StaticDataRequestBody, 0, StaticDataRequestBody.Length)
         data.Close()
         LogToFile(sProcedure, "Submit Data Request..")
         ' Handled as in get_rest_token: 404, 407, 417 and no response at all are raised as
@@ -828,7 +828,7 @@ Module CommonCode
         Dim sProcedure As String = "Interpret Data Response", _
             DataTypeNodes As XmlNodeList, _
             SymbolNodes As XmlNodeList, _
-            DataValueNodeList As XmlNodeList, _
+            DateNodeList As XmlNodeList, _
             DataTypeNode As XmlNode, _
             SymbolNode As XmlNode, _
             sDataType As String, _
@@ -841,7 +841,7 @@ Module CommonCode
 
         LogToFile(sProcedure, "Entry")
         'Establish the range of symbols we have been returned
-        DataValueNodeList = DataResponseNode.SelectSingleNode("./*[local-name()='Dates']").ChildNodes
+        DateNodeList = DataResponseNode.SelectSingleNode("./*[local-name()='Dates']").ChildNodes
         DataTypeNodes = DataResponseNode.SelectNodes("./*[local-name()='DataTypeValues']/*[local-name()='DSDataTypeResponseValue']")
         For i = 1 To DataTypeNodes.Count
             DataTypeNode = DataTypeNodes(i - 1)
@@ -1226,7 +1226,7 @@ Module CommonCode
         'Returns:   True if the response was interpreted
 
         Dim sProcedure As String = "GetTimeSeriesData_POST", _
-            JsonTimeSeriesRequest As Byte(), _
+            TimeSeriesRequestBody As Byte(), _
             request As HttpWebRequest, _
             data As Stream, _
             utf8 As UTF8Encoding, _
@@ -1256,9 +1256,9 @@ Module CommonCode
         request.Accept = "application/xml"
         request.ProtocolVersion = IIf(gUseHttp10, HttpVersion.Version10, HttpVersion.Version11)
         utf8 = New UTF8Encoding()
-        JsonTimeSeriesRequest = utf8.GetBytes(xmlDataRequest.OuterXml)
+        TimeSeriesRequestBody = utf8.GetBytes(xmlDataRequest.OuterXml)
         data = request.GetRequestStream
-        data.Write(JsonTimeSeriesRequest, 0, JsonTimeSeriesRequest.Length)
+        data.Write(TimeSeriesRequestBody, 0, TimeSeriesRequestBody.Length)
         data.Close()
         LogToFile(sProcedure, "Submit Time Series Request..")
         Try
@@ -1431,7 +1431,7 @@ Module CommonCode
         Dim sProcedure As String = "Interpret Time Series Data Response", _
             AdditionalResponseNodes As XmlNodeList, _
             AdditionalResponseNode As XmlNode, _
-            SymbolValueNodeList As XmlNodeList, _
+            DateNodeList As XmlNodeList, _
             DataTypeNodes As XmlNodeList, _
             SymbolNodes As XmlNodeList, _
             SymbolNode As XmlNode, _
@@ -1443,8 +1443,8 @@ Module CommonCode
             sStringValue As String, _
             sElementDataType As String, _
             DataValueNodes As XmlNodeList, _
-            sDataValueDate As String = "", _
-            sDecodedDate As DateTime, _
+            sDataValue As String = "", _
+            dDecodedDate As DateTime, _
             sDate As String, _
             iCount As Integer, _
             iDateCount As Integer, _
@@ -1503,17 +1503,17 @@ Module CommonCode
                 LogToFile(sProcedure, "Extracted Time Series Description updated: " & gTimeSeriesDescription)
             End If
         End If
-        SymbolValueNodeList = DataResponseNode.SelectSingleNode("./*[local-name()='Dates']").ChildNodes
+        DateNodeList = DataResponseNode.SelectSingleNode("./*[local-name()='Dates']").ChildNodes
         'Replace the process to load the dates when there are no date Nodes to tackle the sparse SNAPSHOT and error handling
         DataTypeNodes = DataResponseNode.SelectNodes("./*[local-name()='DataTypeValues']/*[local-name()='DSDataTypeResponseValue']")
-        If SymbolValueNodeList.Count > 0 Then
+        If DateNodeList.Count > 0 Then
             ' Rows run from 0 to Count, one more than there are dates; the last row is left
             ' empty.
-            ReDim gTimeSeriesInfoArray(0 To SymbolValueNodeList.Count, 0 To 1)
+            ReDim gTimeSeriesInfoArray(0 To DateNodeList.Count, 0 To 1)
             'Populate The Date column to the upper dimension of the data returned
-            ReDim sDateString(0 To SymbolValueNodeList.Count - 1)
-            For iCount = 1 To SymbolValueNodeList.Count
-                sDate = SymbolValueNodeList(iCount - 1).InnerText
+            ReDim sDateString(0 To DateNodeList.Count - 1)
+            For iCount = 1 To DateNodeList.Count
+                sDate = DateNodeList(iCount - 1).InnerText
                 ' Keeps characters 1-4, 6-7 and 9-10 joined by "-". "YYYY-MM-DDThh:mm:ss"
                 ' becomes "YYYY-MM-DD".
                 sDateString(iCount - 1) = Mid(sDate, 1, 4) & "-" & Mid(sDate, 6, 2) & "-" & Mid(sDate, 9, 2)
@@ -1548,12 +1548,12 @@ Module CommonCode
                     ReDim TimeSeriesData(DataValueNodes.Count)
                     'Read the value nodes for all the days in the returned dates nodes
                     For iDateCount = 1 To DataValueNodes.Count
-                        sDataValueDate = DataValueNodes(iDateCount - 1).InnerText
+                        sDataValue = DataValueNodes(iDateCount - 1).InnerText
                         ' Doubles other than "NaN" go through Val, which always reads "." as
                         ' the decimal point. "NaN" falls through to the text branch.
-                        If sElementDataType = "DoubleArray" And sDataValueDate <> "NaN" Then
+                        If sElementDataType = "DoubleArray" And sDataValue <> "NaN" Then
                             'Ensure we return a Double if we have a double array - used to be in ExpressionType Check but is now independent of the type - expressiontype can vary for each element
-                            TimeSeriesData(iDateCount - 1) = Val(sDataValueDate)
+                            TimeSeriesData(iDateCount - 1) = Val(sDataValue)
                         Else
                             ' In alpha mode an empty value becomes gDefaultNAString. A value
                             ' matching either date pattern is stored as its Date part;
@@ -1561,19 +1561,19 @@ Module CommonCode
                             ' culture, and a midnight time prints as the date alone.
                             If gReturnDataAsAlpha Then
                                 'provide date formt back to interface to tread array as text objects/
-                                If sDataValueDate = "" Then
+                                If sDataValue = "" Then
                                     'We have no data to report so make returned value null#N/A
-                                    sDataValueDate = gDefaultNAString
-                                ElseIf DateTime.TryParseExact(sDataValueDate, "yyyy-MM-ddTHH:mm:ss", System.Globalization.CultureInfo.InvariantCulture, System.Globalization.DateTimeStyles.None, sDecodedDate) OrElse _
-                                DateTime.TryParseExact(sDataValueDate, "yyyy-MM-dd", System.Globalization.CultureInfo.InvariantCulture, System.Globalization.DateTimeStyles.None, sDecodedDate) Then
+                                    sDataValue = gDefaultNAString
+                                ElseIf DateTime.TryParseExact(sDataValue, "yyyy-MM-ddTHH:mm:ss", System.Globalization.CultureInfo.InvariantCulture, System.Globalization.DateTimeStyles.None, dDecodedDate) OrElse _
+                                DateTime.TryParseExact(sDataValue, "yyyy-MM-dd", System.Globalization.CultureInfo.InvariantCulture, System.Globalization.DateTimeStyles.None, dDecodedDate) Then
                                     'If the returned data is a date then use the short date format to write to the cell by stripping time form the returned string
-                                    sDataValueDate = sDecodedDate.Date
+                                    sDataValue = dDecodedDate.Date
 
                                     'You can mix formats in Excel if required. As we have ISO 860 returned datae strings we could convert to US on UK date format
                                     'ISO 8601 and XML dates are always internationally compatible and unamnbigous as they are yyyy-mm-ddThh:mm.ssZ (YYY-MM-DD for Metastock) so 1969-09-01 = 1st Sept 1969 cf 9th Jan 1969 US/UK
                                 End If
                             End If
-                            TimeSeriesData(iDateCount - 1) = sDataValueDate
+                            TimeSeriesData(iDateCount - 1) = sDataValue
                         End If
                     Next iDateCount
                 Next iSymbolCount
@@ -1597,10 +1597,10 @@ Module CommonCode
             sElementDataType = SymbolNode.SelectSingleNode("./*[local-name()='Type']").InnerText
             DataValueNodes = SymbolNode.SelectSingleNode("./*[local-name()='Value']").ChildNodes
             If sElementDataType.ToLower = "error" Then
-                sDataValueDate = DataValueNodes(0).InnerText
+                sDataValue = DataValueNodes(0).InnerText
                 ' The error text is matched, ignoring case, as a substring against each of the
                 ' three no-data constants.
-                If InStr(sDataValueDate.ToLower, gNODATA.ToLower) > 0 Or InStr(sDataValueDate.ToLower, gNOECONOMICDATA.ToLower) > 0 Or InStr(sDataValueDate.ToLower, gNODATATORETURN.ToLower) > 0 Then
+                If InStr(sDataValue.ToLower, gNODATA.ToLower) > 0 Or InStr(sDataValue.ToLower, gNOECONOMICDATA.ToLower) > 0 Or InStr(sDataValue.ToLower, gNODATATORETURN.ToLower) > 0 Then
                     ' A frequency other than D, W, M, Q or Y leaves dIntLevel at its default,
                     ' DateInterval.Year.
                     LogToFile(sProcedure, "No Data Available detected")
@@ -1652,7 +1652,7 @@ Module CommonCode
                         gTimeSeriesInfoArray(iDateCount - 1, 1) = gDefaultNAString
                     Next iDateCount
                     'Display a message back to the user.
-                    alertUser("The series " & sStringValue & " returned no data from DatastreamEDX: " & vbCr & sDataValueDate)
+                    alertUser("The series " & sStringValue & " returned no data from DatastreamEDX: " & vbCr & sDataValue)
                     LogToFile(sProcedure, "Returning a null array of " & lIntervals & " values.")
                     ' Returns True so the caller lays out the placeholder rows like real data.
                     Return True
@@ -1660,15 +1660,15 @@ Module CommonCode
                     'If we have no data available we don't need to trap bad data request messages from the DSWS system
 
 
-                    LogToFile(sProcedure, "Data retrieval error raised: " & sDataValueDate)
-                    gErrorDetail = sDataValueDate
-                    alertUser("The series " & sStringValue & " returned an error from DatastreamEDX: " & vbCr & sDataValueDate)
+                    LogToFile(sProcedure, "Data retrieval error raised: " & sDataValue)
+                    gErrorDetail = sDataValue
+                    alertUser("The series " & sStringValue & " returned an error from DatastreamEDX: " & vbCr & sDataValue)
                 End If
             Else
                 'If we have no data to return but no error message, there is a problem with the data so do an alert.
-                gErrorDetail = sDataValueDate
-                alertUser("The requested series " & sStringValue & " returned the following message from DatastreamEDX: " & vbCr & sDataValueDate)
-                LogToFile(sProcedure, "Unexpected data retreival message trapped: " & sDataValueDate)
+                gErrorDetail = sDataValue
+                alertUser("The requested series " & sStringValue & " returned the following message from DatastreamEDX: " & vbCr & sDataValue)
+                LogToFile(sProcedure, "Unexpected data retreival message trapped: " & sDataValue)
             End If
             ' Any other error sets gErrorDetail, leaves an empty array and returns False.
             ReDim gTimeSeriesInfoArray(-1, -1) 'Redimension array to zero elements

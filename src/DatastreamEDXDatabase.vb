@@ -295,7 +295,7 @@ Public Class DatastreamEDXDatabase
         gStaticSeries = objectId 'fix up the expression discovered stuff
         ' Holds the frequency as requested, before the DSWS mapping, for the log line comparing
         ' requested and returned frequency.
-        Dim sOriginalSeries As String = gTimeSeriesDataRange(0)
+        Dim sOriginalFrequency As String = gTimeSeriesDataRange(0)
 
         ' Only first letters A, D, W, M, Q and Y are recognised; A becomes Y. Any other first
         ' letter leaves the frequency empty.
@@ -372,7 +372,7 @@ Public Class DatastreamEDXDatabase
         ' A daily frequency is reported to the host as "D5". Other frequencies are passed
         ' upper-cased.
         attrs(2, 1) = IIf(gTimeSeriesReturnFrequency.ToUpper = "D", "D5", gTimeSeriesReturnFrequency.ToUpper)
-        LogToFile(proc, "Preview Error Issue: Frequency requested= " & sOriginalSeries & " Frequency Returned=" & attrs(2, 1).ToString)
+        LogToFile(proc, "Preview Error Issue: Frequency requested= " & sOriginalFrequency & " Frequency Returned=" & attrs(2, 1).ToString)
 
         attrs(3, 0) = "obs"
         attrs(3, 1) = vals.length
