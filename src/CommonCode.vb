@@ -1628,8 +1628,7 @@ Module CommonCode
                     If gTimeSeriesDataRange(0).ToUpper = "W" Then
                         ' Weekly counts gain one only when either end falls on a Saturday or
                         ' Sunday.
-                        Dim datecheck As DateTime = DateValue(gTimeSeriesDataRange(1))
-                        If datecheck.DayOfWeek = DayOfWeek.Saturday Or DateValue(gTimeSeriesDataRange(1)).DayOfWeek = DayOfWeek.Sunday Or DateValue(gTimeSeriesDataRange(2)).DayOfWeek = DayOfWeek.Saturday Or DateValue(gTimeSeriesDataRange(2)).DayOfWeek = DayOfWeek.Sunday Then
+                        If DateValue(gTimeSeriesDataRange(1)).DayOfWeek = DayOfWeek.Saturday Or DateValue(gTimeSeriesDataRange(1)).DayOfWeek = DayOfWeek.Sunday Or DateValue(gTimeSeriesDataRange(2)).DayOfWeek = DayOfWeek.Saturday Or DateValue(gTimeSeriesDataRange(2)).DayOfWeek = DayOfWeek.Sunday Then
                             lIntervals = lIntervals + 1
                         End If
                     Else

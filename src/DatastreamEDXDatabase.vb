@@ -1,7 +1,6 @@
 Imports System.Globalization
 Imports System.Linq
 Imports System.Runtime.InteropServices
-Imports DatastreamDSWS
 Imports EViewsEdx
 Imports System.Text.RegularExpressions
 
