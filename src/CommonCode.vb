@@ -1619,24 +1619,27 @@ Module CommonCode
                         Case "Y"
                             dIntLevel = DateInterval.Year
                     End Select
-                    ' DateDiff counts period boundaries crossed, so one is added to count both
-                    ' ends. A start in one month and an end two months later gives 2, hence 3
-                    ' rows at "M". Daily ranges are recounted afterwards with Work_Days,
-                    ' replacing this figure.
-                    lIntervals = DateDiff(dIntLevel, DateValue(gTimeSeriesDataRange(1)), DateValue(gTimeSeriesDataRange(2)), FirstDayOfWeek.Sunday, FirstWeekOfYear.Jan1)
-                    'Weekly series can contain sat to Sat, sun to sun+ mon -> fri so adjust weekly count as appropriate
-                    If gTimeSeriesDataRange(0).ToUpper = "W" Then
-                        ' Weekly counts gain one only when either end falls on a Saturday or
-                        ' Sunday.
-                        If DateValue(gTimeSeriesDataRange(1)).DayOfWeek = DayOfWeek.Saturday Or DateValue(gTimeSeriesDataRange(1)).DayOfWeek = DayOfWeek.Sunday Or DateValue(gTimeSeriesDataRange(2)).DayOfWeek = DayOfWeek.Saturday Or DateValue(gTimeSeriesDataRange(2)).DayOfWeek = DayOfWeek.Sunday Then
+                    ' A relative start or end, or BDATE, is not a date and leaves lIntervals at 0.
+                    If IsDate(gTimeSeriesDataRange(1)) And IsDate(gTimeSeriesDataRange(2)) Then
+                        ' DateDiff counts period boundaries crossed, so one is added to count both
+                        ' ends. A start in one month and an end two months later gives 2, hence 3
+                        ' rows at "M". Daily ranges are recounted afterwards with Work_Days,
+                        ' replacing this figure.
+                        lIntervals = DateDiff(dIntLevel, DateValue(gTimeSeriesDataRange(1)), DateValue(gTimeSeriesDataRange(2)), FirstDayOfWeek.Sunday, FirstWeekOfYear.Jan1)
+                        'Weekly series can contain sat to Sat, sun to sun+ mon -> fri so adjust weekly count as appropriate
+                        If gTimeSeriesDataRange(0).ToUpper = "W" Then
+                            ' Weekly counts gain one only when either end falls on a Saturday or
+                            ' Sunday.
+                            If DateValue(gTimeSeriesDataRange(1)).DayOfWeek = DayOfWeek.Saturday Or DateValue(gTimeSeriesDataRange(1)).DayOfWeek = DayOfWeek.Sunday Or DateValue(gTimeSeriesDataRange(2)).DayOfWeek = DayOfWeek.Saturday Or DateValue(gTimeSeriesDataRange(2)).DayOfWeek = DayOfWeek.Sunday Then
+                                lIntervals = lIntervals + 1
+                            End If
+                        Else
                             lIntervals = lIntervals + 1
                         End If
-                    Else
-                        lIntervals = lIntervals + 1
-                    End If
 
-                    'Work days handles the increased overid for the added number of saturdays and sundays on dail
-                    If gTimeSeriesDataRange(0).ToUpper = "D" Then lIntervals = Work_Days(gTimeSeriesDataRange(1), gTimeSeriesDataRange(2))
+                        'Work days handles the increased overid for the added number of saturdays and sundays on dail
+                        If gTimeSeriesDataRange(0).ToUpper = "D" Then lIntervals = Work_Days(gTimeSeriesDataRange(1), gTimeSeriesDataRange(2))
+                    End If
                     ' A range holding no period, such as a weekend at "D", still gets the row
                     ' that labels the placeholder.
                     If lIntervals < 1 Then lIntervals = 1

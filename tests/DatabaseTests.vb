@@ -46,6 +46,10 @@ Public Class DatabaseTests
         Assert.Equal({"#N/A"}, vals)
         Assert.Contains("Start_date=1990-01-06, end=1990-01-07, Freq=D5, obs=1,", Table(attr))
 
+        database.ReadObject("ECOCPI~-3M", "M 1990-01-01 1990-06-30", attr, vals, ids)
+        Assert.Equal({"#N/A"}, vals)
+        Assert.Contains("remarks=DatastreamEDX import responded: NO DATA AVAILABLE", Table(attr))
+
         Dim failure = Assert.Throws(Of COMException)(Sub() database.ReadObject("NOSUCH", "M 2015-01-01 2015-12-31", attr, vals, ids))
         Assert.Contains("INVALID CODE OR EXPRESSION ENTERED, NOSUCH", failure.Message)
 
